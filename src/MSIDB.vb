@@ -1,13 +1,13 @@
 Module MSIDB
 	Public Sub FixMSI(ByVal FN As String)
+		Dim objMsi As WindowsInstaller.Database = Nothing, view As WindowsInstaller.View = Nothing
 		Try
 			Dim objInstaller As WindowsInstaller.Installer = CreateObject("WindowsInstaller.Installer")
-			Dim objMsi As WindowsInstaller.Database = objInstaller.OpenDatabase(FN, OpenMode.Input)
+			objMsi = objInstaller.OpenDatabase(FN, OpenMode.Input)
 			Console.ForegroundColor = ConsoleColor.Green
 			Console.WriteLine(NL & "- " & IO.Path.GetFileName(FN))
 			Console.ResetColor()
 
-			Dim view As WindowsInstaller.View
 			' Remove LaunchCondition
 			view = objMsi.OpenView("Delete from LaunchCondition")
 			view.Execute()
@@ -34,6 +34,11 @@ Module MSIDB
 			Console.WriteLine (NL & "- ERROR:")
 			Console.ResetColor()
 			Console.WriteLine(ex.Message)
+		Finally
+			' Let go of the package and its views now, not when they are collected.
+			view = Nothing : objMsi = Nothing
+			GC.Collect()
+			GC.WaitForPendingFinalizers()
 		End Try
 	End Sub
 End Module
